@@ -132,7 +132,7 @@ Public Module DSTvsXML
                 ' writing; its non-empty lines name the holder in the thrown message.
                 Dim fs As New FileStream(DblPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Dim sr As New StreamReader(fs)
-                Using fs, sr
+                Using sr
                     Dim line As String = sr.ReadLine()
                     While Not sr.EndOfStream
                         If line <> "" Then sMessage += line + vbNewLine
@@ -162,7 +162,7 @@ Public Module DSTvsXML
         ' exception reaches the caller.
         Dim Fs4 As New FileStream(DblPath, FileMode.CreateNew, FileAccess.Write, FileShare.None)
         Dim w As New StreamWriter(Fs4)
-        Using Fs4, w
+        Using w
             w.WriteLine("[UserInfo]" & System.Environment.NewLine & "UserName=" & Environment.UserName)
             w.WriteLine(Environment.NewLine)
             w.WriteLine("Machine=" & Environment.MachineName)
