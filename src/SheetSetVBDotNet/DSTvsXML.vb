@@ -198,7 +198,7 @@ Public Module DSTvsXML
 
         Dim Fs4 As New FileStream(sPathLock, FileMode.CreateNew, FileAccess.Write, FileShare.None)
         Dim w As New StreamWriter(Fs4)
-        w.Write("[UserInfo]" & vbCr & vbCrLf & "UserName=" & System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString().Split("\"c)(1) & vbCr & vbCrLf & "Machine=" & System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString().Split("\"c)(0) & vbCr & vbCrLf & vbCrLf)
+        w.Write("[UserInfo]" & vbCr & vbCrLf & "UserName=" & Environment.UserName & vbCr & vbCrLf & "Machine=" & Environment.MachineName & vbCr & vbCrLf & vbCrLf)
         w.Flush() : w.Close()
 
         System.IO.File.SetAttributes(sPathLock, File.GetAttributes(sPathLock) Or FileAttributes.Hidden)
