@@ -14,12 +14,6 @@ Public Class DSTvsXMLTests
     End Sub
 
     <Fact>
-    Public Sub DstToXmlRefusesSamePathAndMissingDst()
-        Assert.Equal("The files must be different", DSTtoXML(Dst, Dst))
-        Assert.Equal(Dst & " does not exist", DSTtoXML(Dst, Xml))
-    End Sub
-
-    <Fact>
     Public Sub XmlEncodesToDstUnderALockAndBack()
         Dim original As Byte() = Enumerable.Range(0, 256).Select(Function(b) CByte(b)).ToArray()
         IO.File.WriteAllBytes(Xml, original)
@@ -37,7 +31,9 @@ Public Class DSTvsXMLTests
     End Sub
 
     <Fact>
-    Public Sub XmlToDstRefusesSamePathsAndMissingXml()
+    Public Sub ConversionsRefuseSamePathsAndMissingSource()
+        Assert.Equal("The files must be different", DSTtoXML(Dst, Dst))
+        Assert.Equal(Dst & " does not exist", DSTtoXML(Dst, Xml))
         Assert.Equal("2 file paths must be different", XMLtoDST(Xml, Xml))
         Assert.Equal(Xml & " does not exist", XMLtoDST(Xml, Dst))
     End Sub
