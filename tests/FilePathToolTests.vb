@@ -23,6 +23,20 @@ Public Class FilePathToolTests
     End Sub
 
     <Fact>
+    Public Sub AbsolutePathTurnsRelativeToTheHomeFolder()
+        ' Here "C:\proj" is a folder under the working folder, as it is on the drive under Windows.
+        Dim cwd As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = IO.Path.GetDirectoryName(Proj)
+        Try
+            IO.Directory.CreateDirectory("C:\proj")
+            Assert.Equal(".\dwg\a.dwg", FixPath2Relative("C:\proj\dwg\a.dwg", "C:\proj"))
+            Assert.Equal("..\proj2\a.dwg", FixPath2Relative("C:\proj2\a.dwg", "C:\proj"))
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PrefixStyles()
         Assert.Equal(".", RelativePathPrefix(RelativePathFormat.Dot))
         Assert.Equal(".\", RelativePathPrefix(RelativePathFormat.DotSlash))
@@ -45,5 +59,8 @@ Public Class FilePathToolTests
     Public Sub MovedDrawingIsFoundUnderTheSheetSetFolder()
         IO.File.WriteAllText(IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(Proj, "dwg")).FullName, "a.dwg"), "")
         Assert.Equal(Proj & "\dwg\a.dwg", FixPath2Abs("\old\proj\dwg\a.dwg", Proj))
+        Dim sheetSet As String = IO.Path.Combine(Sheets, "Job.dst")
+        IO.File.WriteAllText(sheetSet, "")
+        Assert.Equal(Proj & "\dwg\b.dwg", FixPath2Abs("..\dwg\b.dwg", sheetSet))
     End Sub
 End Class

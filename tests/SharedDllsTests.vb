@@ -29,6 +29,9 @@ Public Class SharedDllsTests
         Dim folder As String = SaveAssembly("ProbeExtra")
         LoadSharedDlls.ExtraFolders.Add(folder)
         Assert.Equal(IO.Path.Combine(folder, "ProbeExtra.dll"), LoadByFullName("ProbeExtra").Location)
+        Dim simple As String = SaveAssembly("ProbeSimple")
+        LoadSharedDlls.ExtraFolders.Add(simple)
+        Assert.Equal(IO.Path.Combine(simple, "ProbeSimple.dll"), Assembly.Load("ProbeSimple").Location)
     End Sub
 
     <Fact>

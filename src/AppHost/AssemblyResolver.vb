@@ -23,7 +23,7 @@ Module AssemblyResolver
         patch_assembly.GetReferencedAssemblies()
 
         Dim assemblyName As String
-        assemblyName = args.Name.Substring(0, args.Name.IndexOf(","))
+        assemblyName = args.Name.Split(","c)(0)
 
         ' Resource and satellite lookups are not served here; returning Nothing means this handler
         ' leaves them unresolved.

@@ -66,10 +66,11 @@ Public Module DSTvsXML
     Public Function XMLtoDST(ByVal sXML As String, ByVal sDST As String) As String
 
         If Lookup Is Nothing Then InitLookup()
+        Dim DblPath As String = ""
         Try
             ' The lock is taken before the path checks; if another user holds it, UnlockDstFile
             ' throws and the catch below returns its message.
-            Dim DblPath As String = UnlockDstFile(sDST)
+            DblPath = UnlockDstFile(sDST)
             If sDST = sXML Then
                 XMLtoDST = "2 file paths must be different"
                 Exit Function
@@ -102,11 +103,12 @@ Public Module DSTvsXML
             Next
 
             File.WriteAllBytes(sDST, s)
-            ' The lock is removed only after the write succeeds.
-            File.Delete(DblPath) 'DEL LOCK FILE
         Catch ex As Exception
             XMLtoDST = ex.Message
             Exit Function
+        Finally
+            ' The lock taken here is removed on every path, written or refused.
+            If DblPath <> "" Then File.Delete(DblPath) 'DEL LOCK FILE
         End Try
 
         Return ""
@@ -134,7 +136,7 @@ Public Module DSTvsXML
                 Dim sr As New StreamReader(fs)
                 Using sr
                     Dim line As String = sr.ReadLine()
-                    While Not sr.EndOfStream
+                    While line IsNot Nothing
                         If line <> "" Then sMessage += line + vbNewLine
                         line = sr.ReadLine
                     End While

@@ -57,10 +57,10 @@ Public Class FilePathTool
 
             ' determine the path to the current folder
             Dim index As Integer = 1
-            ' Climbs until the home folder is a case-insensitive substring of path, counting
-            ' levels in index: "C:\proj\dwg\a.dwg" against "C:\proj\sheets" stops at "C:\proj"
-            ' with index 2.
-            Do Until path.ToUpper.Contains(homefolder.ToUpper)
+            ' Climbs until the home folder, ended by "\", is a case-insensitive substring of path,
+            ' counting levels in index: "C:\proj\dwg\a.dwg" against "C:\proj\sheets" stops at
+            ' "C:\proj" with index 2, and "C:\proj2\a.dwg" against "C:\proj" climbs to "C:\".
+            Do Until (path & "\").ToUpper.Contains(homefolder.ToUpper.TrimEnd("\"c) & "\")
                 homefolder = IO.Path.GetDirectoryName(homefolder)
                 index += 1
 
@@ -203,19 +203,19 @@ Public Class FilePathTool
         'check if \..\ or \.\
         Try
             Dim format As RelativePathFormat
-            ' Relative input is resolved first, and the final fallback returns this resolved form,
-            ' not the original text.
-            path = FixRelativePath2Abs(path, sourceFolderPath, format)
             ' A sheet set file given as source is reduced to its folder.
             If IO.File.Exists(sourceFolderPath) Then
                 sourceFolderPath = IO.Path.GetDirectoryName(sourceFolderPath)
             End If
+            ' Relative input is resolved first, and the final fallback returns this resolved form,
+            ' not the original text.
+            path = FixRelativePath2Abs(path, sourceFolderPath, format)
 
             ' determine if path contains full path up to drive letter:
             '  path: "C:\proj\mainmodel\dwg\file.dwg", "C:\proj\model1\dwg","c:\XREfs":
             If IO.File.Exists(path) OrElse IO.Directory.Exists(path) Then
                 ' An existing path inside the source folder is kept.
-                If path.ToUpper.Contains(sourceFolderPath.ToUpper) Then
+                If (path & "\").ToUpper.Contains(sourceFolderPath.ToUpper.TrimEnd("\"c) & "\") Then
                     Return path
                 End If
             End If
