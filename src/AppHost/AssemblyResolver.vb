@@ -11,7 +11,7 @@ Namespace AppHost
 Module AssemblyResolver
     Private patch_assembly As System.Reflection.Assembly
 
-    Private Function Get_personal_files_dir() As String
+    Private Function Get_program_files_dir() As String
         Dim Programs_dir As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
         ' A 32-bit process still probes the plain folder: "C:\Program Files (x86)" loses its last
         ' 6 characters and becomes "C:\Program Files".
@@ -42,7 +42,7 @@ Module AssemblyResolver
         Dim SharedFolder As String
         SharedFolder = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
         Dim Programs_dir As String
-        Programs_dir = Get_personal_files_dir()
+        Programs_dir = Get_program_files_dir()
         Dim AppData_dir As String
         AppData_dir = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
         '--SET Current_dll_path
@@ -94,7 +94,7 @@ Module AssemblyResolver
 
         '--CHECK Program Files folder
         If Not IO.File.Exists(Current_dll_path) Then
-            Current_dll_path = Path.Combine(Get_personal_files_dir(), "FENROTOR World", "Shared Files", assemblyName + ".dll")
+            Current_dll_path = Path.Combine(Get_program_files_dir(), "FENROTOR World", "Shared Files", assemblyName + ".dll")
         End If
 
         '--CHECK Folder above
