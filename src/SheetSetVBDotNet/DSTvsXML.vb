@@ -162,8 +162,8 @@ Public Module DSTvsXML
 
         ' CreateNew throws if another process created the lock after the delete above, and that
         ' exception reaches the caller.
-        Dim Fs4 As New FileStream(DblPath, FileMode.CreateNew, FileAccess.Write, FileShare.None)
-        Dim w As New StreamWriter(Fs4)
+        Dim fsLock As New FileStream(DblPath, FileMode.CreateNew, FileAccess.Write, FileShare.None)
+        Dim w As New StreamWriter(fsLock)
         Using w
             w.WriteLine("[UserInfo]" & System.Environment.NewLine & "UserName=" & Environment.UserName)
             w.WriteLine(Environment.NewLine)
@@ -180,7 +180,7 @@ Public Module DSTvsXML
 
         ' Swaps the last three characters: C:\Sets\Job.dst gives C:\Sets\Job.xml and
         ' C:\Sets\Job.dbl.
-        Dim sPathDst As String = dstPath.Substring(0, dstPath.Length - 3) + "xml"
+        Dim sPathXml As String = dstPath.Substring(0, dstPath.Length - 3) + "xml"
         Dim sPathLock As String = dstPath.Substring(0, dstPath.Length - 3) + "dbl"
 
 
@@ -198,18 +198,18 @@ Public Module DSTvsXML
             Return False
         End If
 
-        Dim Fs4 As New FileStream(sPathLock, FileMode.CreateNew, FileAccess.Write, FileShare.None)
-        Dim w As New StreamWriter(Fs4)
+        Dim fsLock As New FileStream(sPathLock, FileMode.CreateNew, FileAccess.Write, FileShare.None)
+        Dim w As New StreamWriter(fsLock)
         w.Write("[UserInfo]" & vbCr & vbCrLf & "UserName=" & Environment.UserName & vbCr & vbCrLf & "Machine=" & Environment.MachineName & vbCr & vbCrLf & vbCrLf)
         w.Flush() : w.Close()
 
         System.IO.File.SetAttributes(sPathLock, File.GetAttributes(sPathLock) Or FileAttributes.Hidden)
         ' Reopened sharing only Read, so others can read the holder text but cannot delete the
         ' lock while DSTtoXML runs.
-        Fs4 = New FileStream(sPathLock, FileMode.Open, FileAccess.Write, FileShare.Read)
+        fsLock = New FileStream(sPathLock, FileMode.Open, FileAccess.Write, FileShare.Read)
 
-        Dim mmm As String = DSTvsXML.DSTtoXML(dstPath, sPathDst)
-        Fs4.Close()
+        Dim sMessage As String = DSTvsXML.DSTtoXML(dstPath, sPathXml)
+        fsLock.Close()
 
         Try
             DeleteFile(sPathLock)
@@ -219,8 +219,8 @@ Public Module DSTvsXML
 
 
         ' Success needs both an empty message from DSTtoXML and the XML file on disk.
-        If Not FileExists(sPathDst) OrElse mmm <> "" Then
-            msg = "Conversion to xml fails:" & vbCrLf & dstPath & " >>> " & sPathDst
+        If Not FileExists(sPathXml) OrElse sMessage <> "" Then
+            msg = "Conversion to xml fails:" & vbCrLf & dstPath & " >>> " & sPathXml
             Return False
         End If
         Return True
