@@ -243,9 +243,8 @@ Public Class FilePathTool
                         tmpsourcefolderpath = tmpsourcefolderpath.Substring(0, tmpsourcefolderpath.Length - 1)
                     End If
 
-                    ' Count is the string length, so file is the tail after the trimmed folder,
-                    ' starting with "\".
-                    Dim file As String = path.Substring(tmpsourcefolderpath.Count)
+                    ' file is the tail after the trimmed folder, starting with "\".
+                    Dim file As String = path.Substring(tmpsourcefolderpath.Length)
                     Dim absPath As String = sourceFolderPath & file
 
                     If IO.File.Exists(absPath) OrElse IO.Directory.Exists(absPath) Then
