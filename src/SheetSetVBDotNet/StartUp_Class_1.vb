@@ -35,7 +35,7 @@ Public Class StartUp_Class_1
       
     End Sub
 
-    Private Shared Sub Try_AddFENROTORLogo(b As Object, c As EventArgs)
+    Private Shared Sub Try_AddFENROTORLogo(sender As Object, e As EventArgs)
         Dim doc = Core.Application.DocumentManager.MdiActiveDocument
         If doc IsNot Nothing Then
             Try
